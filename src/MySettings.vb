@@ -1,0 +1,5 @@
+Option Strict On
+Option Explicit On
+
+Partial Friend NotInheritable Class MySettings
+End Class
