@@ -17,12 +17,18 @@ Module AquaCommPackets
         REQ_TEST = 7
     End Enum
 
+    Enum EOLStatus
+        NONE = 0
+        INTEST = 1
+    End Enum
+
     Private ledTimer As Timers.Timer
     ''' <summary>
     ''' Poll replies, packet serving and the LED timer all read this one value, so a status change
     ''' takes effect at the next controller poll.
     ''' </summary>
     Private status As enmStatus = enmStatus.NONE
+    Public statusEOL As EOLStatus = EOLStatus.NONE
     ''' <summary>
     ''' Frames decoded but not yet handled, in arrival order; AnalysePackets empties it front first.
     ''' </summary>
@@ -105,6 +111,17 @@ Module AquaCommPackets
             Command = 0
             PayLen = 0
             CRC = 0
+        End Sub
+
+        ''' <summary>
+        ''' Arguments in wire order; the payload is copied into the 65 slots, the rest stay 0.
+        ''' </summary>
+        Public Sub New(ByVal address As Byte, ByVal command As Byte, ByVal payLen As Byte, ByVal payLoad() As Byte, ByVal crc As Byte)
+            Me.Address = address
+            Me.Command = command
+            Me.PayLen = payLen
+            Array.Copy(payLoad, PayLoadValue, payLoad.Length)
+            Me.CRC = crc
         End Sub
 
         ''' <summary>

@@ -200,6 +200,7 @@ Public Class MainWindow
         mainWindow.imgConnecting.Source = New Windows.Media.Imaging.BitmapImage(New Uri("/AquaUpdater;component/Resources/Connecting_light_LL.png", UriKind.Relative))
         AquaCommPackets.SetStatus(AquaCommPackets.enmStatus.NONE)
 
+        Serial.CloseSerial()
         Me.Setbtnfile(False)
         Me.SetbtnEnabled(False)
 
