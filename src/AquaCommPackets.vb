@@ -436,12 +436,11 @@ Module AquaCommPackets
             If IsNothing(ledTimer) Then
                 ledTimer = New Timers.Timer
                 ledTimer.Enabled = False
+                AddHandler ledTimer.Elapsed, AddressOf SwitchOffLED
 
             End If
             ' Restarts only when no switch-off is pending, so bursts of chunks extend no timer.
             If ledTimer.Enabled = False Then
-
-                AddHandler ledTimer.Elapsed, AddressOf SwitchOffLED
 
                 ledTimer.Interval = 100
                 ledTimer.Enabled = True

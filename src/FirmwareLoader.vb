@@ -30,8 +30,8 @@ Public Class FirmwareLoader
 
 
             ' ReDim buffer(i) makes i + 1 bytes, so each pass writes i pattern bytes and a
-            ' trailing 0. Any exception, including the file already existing under CreateNew, is
-            ' swallowed.
+            ' trailing 0. Any exception, including the file already existing under CreateNew, closes
+            ' the stream and goes on to the caller.
             For i As Integer = 1 To 100
 
                 ReDim buffer(i)
@@ -45,6 +45,8 @@ Public Class FirmwareLoader
 
 
         Catch ex As Exception
+            If fd IsNot Nothing Then fd.Close()
+            Throw
         End Try
 
     End Sub

@@ -99,7 +99,7 @@ Public Class MainWindow
         fileBrowse.DefaultExt = ".bin"
         fileBrowse.Filter = "Files di firmware AquaGo | *.bin"
         If fileBrowse.ShowDialog Then
-            fileStream = New IO.FileStream(fileBrowse.FileName, IO.FileMode.Open)
+            fileStream = New IO.FileStream(fileBrowse.FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
             ' The firmware image must be exactly &H80000 bytes (524288, i.e. 512 KiB). Any other
             ' size is rejected before the path is stored, and the stream is closed on both paths
             ' so the file is not left open.
