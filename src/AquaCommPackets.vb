@@ -114,13 +114,14 @@ Module AquaCommPackets
         End Sub
 
         ''' <summary>
-        ''' Arguments in wire order; the payload is copied into the 65 slots, the rest stay 0.
+        ''' Arguments in wire order; the payload is copied into the 65 slots, the rest stay 0. Bytes
+        ''' past the 65th are not kept.
         ''' </summary>
         Public Sub New(ByVal address As Byte, ByVal command As Byte, ByVal payLen As Byte, ByVal payLoad() As Byte, ByVal crc As Byte)
             Me.Address = address
             Me.Command = command
             Me.PayLen = payLen
-            Array.Copy(payLoad, PayLoadValue, payLoad.Length)
+            Array.Copy(payLoad, PayLoadValue, Math.Min(payLoad.Length, PayLoadValue.Length))
             Me.CRC = crc
         End Sub
 

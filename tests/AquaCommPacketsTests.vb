@@ -41,4 +41,15 @@ Public Class AquaCommPacketsTests
         Assert.Equal(New Byte() {85, 253, 10}, AquaCommPackets.RemainingBytes.ToArray())
     End Sub
 
+    <Fact>
+    Public Sub AFrameLongerThanThePayloadSlotsIsQueuedWithoutThrowing()
+        ' Junk met on connecting mid-stream can read as a start byte with a length over 65.
+        Dim frame(70) As Byte
+        frame(0) = 85
+        frame(3) = 66
+        Receive(frame)
+
+        Assert.Equal(66, Assert.Single(AquaCommPackets.PacketList).PayLen)
+    End Sub
+
 End Class
