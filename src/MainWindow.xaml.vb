@@ -138,9 +138,17 @@ Public Class MainWindow
             AquaCommPackets.SetStatus(AquaCommPackets.enmStatus.CONNECTING)
 
             ' Port settings are applied before opening, and receiving starts only once the port is
-            ' open.
+            ' open. A port that cannot be opened, in use or gone, returns to the disconnected state.
+            ' The port choice is locked while the port is open.
             Serial.CommPortSetup()
-            Serial.OpenSerial()
+            Try
+                Serial.OpenSerial()
+            Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Critical, "ERROR!")
+                imgConnect_MouseUp(sender, e)
+                Exit Sub
+            End Try
+            cmbPorts.IsEnabled = False
             Serial.StartReceivingAquaComm()
         Else
             ' Returns to the disconnected look and state, and turns off the file and upgrade
@@ -152,6 +160,7 @@ Public Class MainWindow
             AquaCommPackets.SetStatus(AquaCommPackets.enmStatus.NONE)
 
             Serial.CloseSerial()
+            cmbPorts.IsEnabled = True
             Me.Setbtnfile(False)
             Me.SetbtnEnabled(False)
         End If
@@ -201,6 +210,7 @@ Public Class MainWindow
         AquaCommPackets.SetStatus(AquaCommPackets.enmStatus.NONE)
 
         Serial.CloseSerial()
+        cmbPorts.IsEnabled = True
         Me.Setbtnfile(False)
         Me.SetbtnEnabled(False)
 
