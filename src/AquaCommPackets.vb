@@ -248,7 +248,7 @@ Module AquaCommPackets
                         ' Answer to PC connection
                         If Me.Address = 253 Then
                             value = value & "-----> ASK: PC Client has request?"
-                            ' Reads status before executePacketActon changes it, so the text
+                            ' Reads status before executePacketAction changes it, so the text
                             ' matches the reply built for this same poll. CONNECTING adds no reply
                             ' text.
                             If status = enmStatus.CONNECTING Then
@@ -266,7 +266,7 @@ Module AquaCommPackets
                     Case 10
 
                         ' Bin Files Packet
-                        If (Me.PayLoadItem(0) + (Me.PayLoadItem(1) * 256)) = MainWindow.mainWindow.fwBundle.getPakcetsAmount Then
+                        If (Me.PayLoadItem(0) + (Me.PayLoadItem(1) * 256)) = MainWindow.mainWindow.fwBundle.getPacketsAmount Then
                             value = value & "-----> Last Packet sent (" & (Me.PayLoadItem(0) + (Me.PayLoadItem(1) * 256)).ToString & ")"
                         ElseIf (Me.PayLoadItem(0) + (Me.PayLoadItem(1) * 256)) Mod 50 = 0 Then
                             value = value & "-----> ASK: Ask for FW pck number: " & (Me.PayLoadItem(0) + (Me.PayLoadItem(1) * 256)).ToString
@@ -283,7 +283,7 @@ Module AquaCommPackets
     ''' <summary>
     ''' Acts on one decoded frame. Only frames from address 253 get a reply or change status.
     ''' </summary>
-    Public Sub executePacketActon(ByVal packet As Packet)
+    Public Sub executePacketAction(ByVal packet As Packet)
 
         ' Packet from CLIENT
 
@@ -356,8 +356,8 @@ Module AquaCommPackets
                     If packet.Address = 253 Then
                         Dim PayLoad(2) As Byte
                         ' Packet count, low byte first: 300 packets gives 44 then 1.
-                        PayLoad(0) = MainWindow.mainWindow.fwBundle.getPakcetsAmount() Mod 256
-                        PayLoad(1) = MainWindow.mainWindow.fwBundle.getPakcetsAmount() \ 256
+                        PayLoad(0) = MainWindow.mainWindow.fwBundle.getPacketsAmount() Mod 256
+                        PayLoad(1) = MainWindow.mainWindow.fwBundle.getPacketsAmount() \ 256
                         Serial.WriteAquaComm(0, packet.Command, 2, PayLoad)
                     End If
 
@@ -371,7 +371,7 @@ Module AquaCommPackets
                         Console.WriteLine("AquaComm: request received for packet: " & pckNum.ToString)
                         Serial.WriteBinPacket(MainWindow.mainWindow.fwBundle.getPacket(pckNum))
                         ' Percent of the list sent, e.g. request 50 of 200 gives 25.
-                        MainWindow.mainWindow.SetPrgActionProgress((pckNum * 100) / MainWindow.mainWindow.fwBundle.getPakcetsAmount)
+                        MainWindow.mainWindow.SetPrgActionProgress((pckNum * 100) / MainWindow.mainWindow.fwBundle.getPacketsAmount)
 
                         ' Action LED switches color every 10 packets: 0-9 color 1, 10-19 color 2,
                         ' and so on.
@@ -530,11 +530,11 @@ Module AquaCommPackets
 
         While PacketList.Count > 0
 
-            ' Called before executePacketActon so the logged reply reflects the status before this
+            ' Called before executePacketAction so the logged reply reflects the status before this
             ' packet changes it.
             If PacketList.Item(0).getPacketString <> "" Then
             End If
-            executePacketActon(PacketList.Item(0))
+            executePacketAction(PacketList.Item(0))
             PacketList.RemoveAt(0)
         End While
 

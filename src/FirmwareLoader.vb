@@ -161,14 +161,14 @@ Public Class FirmwareLoader
 
     End Function
 
-    Public Function getPakcetsAmount() As Integer
+    Public Function getPacketsAmount() As Integer
 
         Return packets.Count
 
     End Function
 
     ''' <summary>
-    ''' Zero-based; an index at or past getPakcetsAmount throws.
+    ''' Zero-based; an index at or past getPacketsAmount throws.
     ''' </summary>
     Public Function getPacket(ByVal pkt_num As Integer) As Byte()
 

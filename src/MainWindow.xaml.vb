@@ -17,8 +17,8 @@ Public Class MainWindow
     Public Const Code_TO As Integer = 2
 
     Public smpWriteCommEnable As Semaphore
-    Dim timeoutTImer As Timers.Timer
-    Dim packetInTrasmission As Integer
+    Dim timeoutTimer As Timers.Timer
+    Dim packetInTransmission As Integer
     Dim totalPackets As Integer
     Dim transmission_error As Integer
 
@@ -63,10 +63,10 @@ Public Class MainWindow
         smpWriteCommEnable = New Semaphore(1, 1)
         ' System.Timers.Timer raises Elapsed on a thread-pool thread, so TimeOutWaitingACK runs
         ' off the UI thread. The interval is left at the default of 100 ms.
-        timeoutTImer = New Timers.Timer
-        AddHandler timeoutTImer.Elapsed, AddressOf TimeOutWaitingACK
+        timeoutTimer = New Timers.Timer
+        AddHandler timeoutTimer.Elapsed, AddressOf TimeOutWaitingACK
         ' The timer stays stopped here and only fires after something starts it.
-        timeoutTImer.Stop()
+        timeoutTimer.Stop()
         serialPortFound = False
 
     End Sub
@@ -220,13 +220,13 @@ Public Class MainWindow
     End Sub
     Public Delegate Sub SetConnectingLEDColorDelegate(ByVal color As Integer)
     Public Sub SetConnectingLEDColor(color As Integer)
-        Dim mySetConnectingLef As SetConnectingLEDColorDelegate
+        Dim mySetConnectingLED As SetConnectingLEDColorDelegate
 
         ' Called from non-UI threads such as the serial receiver or the timer. It re-enters itself
         ' through Dispatcher.Invoke, which blocks the caller until the UI has been updated.
         If Me.CheckAccess = False Then
-                mySetConnectingLef = New SetConnectingLEDColorDelegate(AddressOf SetConnectingLEDColor)
-                Me.Dispatcher.Invoke(mySetConnectingLef, color)
+                mySetConnectingLED = New SetConnectingLEDColorDelegate(AddressOf SetConnectingLEDColor)
+                Me.Dispatcher.Invoke(mySetConnectingLED, color)
                 Exit Sub
         End If
 
@@ -245,11 +245,11 @@ Public Class MainWindow
 
     Public Delegate Sub SetActionLEDColorDelegate(ByVal color As Integer)
     Public Sub SetActionLEDColor(color As Integer)
-        Dim mySetConnectingLef As SetActionLEDColorDelegate
+        Dim mySetActionLED As SetActionLEDColorDelegate
 
         If Me.CheckAccess = False Then
-            mySetConnectingLef = New SetActionLEDColorDelegate(AddressOf SetActionLEDColor)
-            Me.Dispatcher.Invoke(mySetConnectingLef, color)
+            mySetActionLED = New SetActionLEDColorDelegate(AddressOf SetActionLEDColor)
+            Me.Dispatcher.Invoke(mySetActionLED, color)
             Exit Sub
         End If
 

@@ -32,7 +32,7 @@ Public Class FirmwareLoaderTests
         Dim loader As FirmwareLoader = LoaderFor(&H80000)
 
         Assert.True(loader.CreateFWPackets())
-        Assert.Equal(2622, loader.getPakcetsAmount())
+        Assert.Equal(2622, loader.getPacketsAmount())
         For index As Integer = 0 To 2621
             Dim frame() As Byte = loader.getPacket(index)
             Assert.Equal(If(index = 2621, 97, 209), frame.Length)
@@ -53,7 +53,7 @@ Public Class FirmwareLoaderTests
         Dim loader As FirmwareLoader = LoaderFor(0)
 
         Assert.True(loader.CreateFWPackets())
-        Assert.Equal(0, loader.getPakcetsAmount())
+        Assert.Equal(0, loader.getPacketsAmount())
     End Sub
 
 End Class
