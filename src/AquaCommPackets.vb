@@ -472,11 +472,11 @@ Module AquaCommPackets
     End Sub
 
     ''' <summary>
-    ''' Frame layout: 85 start byte, one byte, command, payload length, payload, checksum byte.
+    ''' Frame layout: 85 start byte, address, command, payload length, payload, checksum byte.
     ''' Every complete frame is queued; bytes up to the end of the last one are dropped.
     ''' </summary>
     Public Sub decodeRemaining()
-        Dim receivedChecksum, dataLen, pktChksum, cmd As Byte
+        Dim receivedChecksum, dataLen, address, cmd As Byte
         Dim data() As Byte
         Dim pktStart As Integer
         Dim packet As Packet
@@ -495,7 +495,7 @@ Module AquaCommPackets
                     ' Moving myPtr through the frame makes the loop resume after it, so an 85
                     ' inside a payload is not taken as a start.
                     myPtr = myPtr + 1
-                    pktChksum = RemainingBytes.Item(myPtr)
+                    address = RemainingBytes.Item(myPtr)
                     myPtr = myPtr + 1
                     cmd = RemainingBytes.Item(myPtr)
                     myPtr = myPtr + 1
@@ -507,9 +507,9 @@ Module AquaCommPackets
                     receivedChecksum = RemainingBytes.Item(myPtr)
 
                     pktStart = myPtr + 1
-                    ' Arguments go in wire order: byte after 85, command, length, payload,
+                    ' Arguments go in wire order: address, command, length, payload,
                     ' checksum.
-                    packet = New Packet(pktChksum, cmd, dataLen, data, receivedChecksum)
+                    packet = New Packet(address, cmd, dataLen, data, receivedChecksum)
                     PacketList.Add(packet)
 
                 End If

@@ -155,9 +155,9 @@ Public Class FirmwareLoader
     ''' </summary>
     Private Function SwapBytes(ByVal crc_16 As Integer) As Integer
 
-        Dim swapped As Integer
-        swapped = (crc_16 And &HFF00)
-        Return ((((crc_16 And &HFF)) * 256) + swapped \ 256) And &HFFFF
+        Dim highByte As Integer
+        highByte = (crc_16 And &HFF00)
+        Return ((((crc_16 And &HFF)) * 256) + highByte \ 256) And &HFFFF
 
     End Function
 
