@@ -449,7 +449,7 @@ Module AquaCommPackets
             End If
         End If
         For myVar = 0 To bytes.Length - 1
-            AquaUpdater.AquaCommPackets.RemainingBytes.Add(bytes(myVar))
+            RemainingBytes.Add(bytes(myVar))
         Next
         ' Decoding must come first: AnalysePackets only sees frames already moved into PacketList.
         decodeRemaining()
@@ -532,8 +532,7 @@ Module AquaCommPackets
 
             ' Called before executePacketAction so the logged reply reflects the status before this
             ' packet changes it.
-            If PacketList.Item(0).getPacketString <> "" Then
-            End If
+            PacketList.Item(0).getPacketString()
             executePacketAction(PacketList.Item(0))
             PacketList.RemoveAt(0)
         End While

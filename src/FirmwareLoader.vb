@@ -139,7 +139,7 @@ Public Class FirmwareLoader
         crc_16 = &HFFFF
         While (n >= 0)
             crc_16 = SwapBytes(crc_16)
-            crc_16 = crc_16 Xor (p(ind))
+            crc_16 = crc_16 Xor p(ind)
             ind = ind + 1
             crc_16 = crc_16 Xor ((crc_16 And &HFF) >> 4)
             crc_16 = crc_16 Xor ((crc_16 << 8) << 4)
@@ -157,7 +157,7 @@ Public Class FirmwareLoader
 
         Dim highByte As Integer
         highByte = (crc_16 And &HFF00)
-        Return ((((crc_16 And &HFF)) * 256) + highByte \ 256) And &HFFFF
+        Return (((crc_16 And &HFF) * 256) + highByte \ 256) And &HFFFF
 
     End Function
 
